@@ -9,6 +9,12 @@ Imports System.Security.Cryptography
 ''' </summary>
 <ServiceContract()>
 Public Interface ISimpleWebService
+    ''' <summary>
+    ''' Declared first: Mono takes the first operation whose UriTemplate matches.
+    ''' </summary>
+    <OperationContract()>
+    <WebGet(UriTemplate:="/favicon.ico")>
+    Function FavIcon() As Stream
     <OperationContract>
     <WebGet(UriTemplate:="/{*content}")>
     Function GetSimpleData(ByVal content As String) As Stream
@@ -20,7 +26,4 @@ Public Interface ISimpleWebService
     <WebInvoke(UriTemplate:="/{*content}")>
     Function PostSimpleData(ByVal content As String) As Stream
 
-    <OperationContract()>
-    <WebGet(UriTemplate:="/favicon.ico")>
-    Function FavIcon() As Stream
 End Interface

@@ -59,7 +59,10 @@ Public Class cSimpleWebService
             Else
                 BS.Security.Transport.ClientCredentialType = HttpClientCredentialType.None
             End If
-            Dim p = SimpleWebServiceHost.AddServiceEndpoint(GetType(TInterface), BS, "http://localhost:" & iHTTPPort & "/" & sBaseURL.TrimStart("/"c))
+            ' Mono's WebHttpBinding ignores ClientCredentialType; Basic is set on the transport itself.
+            Dim CB As New CustomBinding(BS)
+            If basicAuthenticator IsNot Nothing Then CB.Elements.Find(Of HttpTransportBindingElement)().AuthenticationScheme = System.Net.AuthenticationSchemes.Basic
+            Dim p = SimpleWebServiceHost.AddServiceEndpoint(GetType(TInterface), CB, "http://localhost:" & iHTTPPort & "/" & sBaseURL.TrimStart("/"c))
             Dim WHB = New WebHttpBehavior
             ' Replies in XML or JSON according to the request's Accept header or content type.
             WHB.AutomaticFormatSelectionEnabled = True
@@ -74,15 +77,16 @@ Public Class cSimpleWebService
             Else
                 BS.Security.Transport.ClientCredentialType = HttpClientCredentialType.None
             End If
-            Dim p = SimpleWebServiceHost.AddServiceEndpoint(GetType(TInterface), BS, "https://localhost:" & iSSLPort & "/" & sBaseURL.TrimStart("/"c))
+            Dim CB As New CustomBinding(BS)
+            If basicAuthenticator IsNot Nothing Then CB.Elements.Find(Of HttpTransportBindingElement)().AuthenticationScheme = System.Net.AuthenticationSchemes.Basic
+            Dim p = SimpleWebServiceHost.AddServiceEndpoint(GetType(TInterface), CB, "https://localhost:" & iSSLPort & "/" & sBaseURL.TrimStart("/"c))
             Dim WHB = New WebHttpBehavior
             WHB.AutomaticFormatSelectionEnabled = True
             p.Behaviors.Add(WHB)
         End If
         AddHandler SimpleWebServiceHost.Faulted, AddressOf WebServiceHost_Faulted
 
-        ' The validator takes effect only together with the Basic credential type set on each
-        ' binding above.
+        ' The validator takes effect only together with the Basic scheme set on each binding above.
         If basicAuthenticator IsNot Nothing Then
             Dim CRED As New ServiceCredentials
             CRED.UserNameAuthentication.UserNamePasswordValidationMode = ServiceModel.Security.UserNamePasswordValidationMode.Custom
@@ -128,7 +132,7 @@ Public Class cSimpleWebService
         If udfPostOrGet IsNot Nothing Then
             Return udfPostOrGet(url)
         Else
-            Return Nothing
+            Return New MemoryStream()
         End If
     End Function
     ''' <summary>
@@ -143,7 +147,7 @@ Public Class cSimpleWebService
             Return New MemoryStream(modByteFunctions.ConvertIconToByteArray(icFavIcon))
         Else
             ' Without an icon the response has no body.
-            Return Nothing
+            Return New MemoryStream()
         End If
     End Function
 
@@ -155,14 +159,15 @@ Public Class cSimpleWebService
         WebOperationContext.Current.OutgoingResponse.ContentType = "text/html"
         Dim qparams = WebOperationContext.Current.IncomingRequest.UriTemplateMatch.QueryParameters
         Dim Body As String = ""
-        If Not String.IsNullOrEmpty(OperationContext.Current.RequestContext.RequestMessage.ToString) Then
-            Body = Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte()))
+        ' Under Mono a raw request body is read only through the request message's Stream property.
+        If Not OperationContext.Current.RequestContext.RequestMessage.IsEmpty Then
+            Body = New StreamReader(CType(CObj(OperationContext.Current.RequestContext.RequestMessage).Stream, Stream), System.Text.Encoding.UTF8).ReadToEnd()
         End If
         If Not String.IsNullOrEmpty(Body) Then
             Body = "<br/>Body: " & vbCrLf & System.Net.WebUtility.HtmlEncode(Body)
         End If
-        Dim response As String = "<html><br/>Route:" & System.Net.WebUtility.HtmlEncode(content) & "<br/>Parameters:" & System.Net.WebUtility.HtmlEncode(qparams.ToString) & Body & "</html>"
+        Dim response As String = "<html><br/>Route:" & System.Net.WebUtility.HtmlEncode(content) & "<br/>Parameters:" & System.Net.WebUtility.HtmlEncode(String.Join("&", qparams.AllKeys.Select(Function(k) k & "=" & qparams(k)))) & Body & "</html>"
         If Environment.UserInteractive Then Console.WriteLine("Serving HTTP data:" & vbCrLf & response)
-        Return New MemoryStream(Text.Encoding.UTF8.GetBytes(response))
+        Return New MemoryStream(System.Text.Encoding.UTF8.GetBytes(response))
     End Function
 End Class

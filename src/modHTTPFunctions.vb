@@ -187,6 +187,10 @@ Public Module modHTTPFunctions
                 m_oHTTP.bRet = False
                 Exit Sub
 
+            Catch exAbort As ThreadAbortException
+                ' Timed out in flight: sRet stays as the worker last set it.
+                Exit Sub
+
             Catch WebEx As WebException
 
                 m_oHTTP.sRet = "Error: " & "Web Exception"
