@@ -25,5 +25,4 @@ Public Interface ISimpleWebService
     <OperationContract>
     <WebInvoke(UriTemplate:="/{*content}")>
     Function PostSimpleData(ByVal content As String) As Stream
-
 End Interface
