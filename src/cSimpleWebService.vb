@@ -41,9 +41,10 @@ Public Class cSimpleWebService
 
     Public Overridable Function StartHost(Of TInterface)(Optional sBaseURL As String = "", Optional iHTTPPort As Integer = 26000, Optional iSSLPort As Integer = -1, Optional basicAuthenticator As System.IdentityModel.Selectors.UserNamePasswordValidator = Nothing, Optional cert As X509Certificate2 = Nothing) As ServiceHost
         If Not String.IsNullOrEmpty(sBaseURL) AndAlso sBaseURL = "/" Then sBaseURL = ""
-        ' Only an Opened host is closed before being replaced; a host in any other state is
-        ' dropped without Close.
+        ' An Opened host is closed before being replaced; a host in any other state, such as
+        ' Faulted, is aborted so that its listeners are released.
         If SimpleWebServiceHost IsNot Nothing AndAlso SimpleWebServiceHost.State = CommunicationState.Opened Then SimpleWebServiceHost.Close()
+        If SimpleWebServiceHost IsNot Nothing AndAlso SimpleWebServiceHost.State <> CommunicationState.Closed Then SimpleWebServiceHost.Abort()
         SimpleWebServiceHost = New ServiceHost(Me)
         ' A port of zero or less skips that endpoint. If both are skipped, the host has no
         ' endpoints, Open throws, and Nothing is returned.
@@ -117,7 +118,7 @@ Public Class cSimpleWebService
 
     Public Overridable Sub StopHost()
         If SimpleWebServiceHost IsNot Nothing Then
-            SimpleWebServiceHost.Close()
+            If SimpleWebServiceHost.State = CommunicationState.Faulted Then SimpleWebServiceHost.Abort() Else SimpleWebServiceHost.Close()
             SimpleWebServiceHost = Nothing
         End If
     End Sub

@@ -219,8 +219,8 @@ Public Module modHTTPFunctions
 #Region "Get HTTP Request Functions"
 
     Public Function GetHttpRspAsMemoryStream(Rsp As WebResponse, ByRef MemStream As MemoryStream, ByRef sErr As String) As Boolean
-        ' Static, so one buffer is shared by every call for the life of the module.
-        Static myWriteBuffer() As Byte = New Byte((READ_BUFFER_SIZE) - 1) {}
+        ' A buffer for each call, so requests on other threads do not overwrite it.
+        Dim myWriteBuffer() As Byte = New Byte((READ_BUFFER_SIZE) - 1) {}
         Dim bSuccess As Boolean = False
         Dim iReadLen As Integer
         Dim iReadCursor As Integer
@@ -356,10 +356,9 @@ Public Module modHTTPFunctions
             requestArgs(6) = "keep-alive" ''connection
             requestArgs(7) = request.ContentType ''content-type
 
-            ' Adds an empty key to the caller's own dictionary, which becomes an unnamed form
-            ' field. Passing the same dictionary again throws, because Dictionary.Add rejects the
-            ' duplicate key.
-            If di IsNot Nothing Then di.Add("", "")
+            ' Adds an empty key to a copy of the caller's dictionary, which becomes an unnamed form
+            ' field; the caller's own dictionary stays as it was.
+            If di IsNot Nothing Then di = New Dictionary(Of String, String)(di) : di.Add("", "")
 
 
             '''Write our request headers into the stream
@@ -392,6 +391,7 @@ Public Module modHTTPFunctions
             memStream.Close()
 
             sReturn = sr.ReadToEnd
+            wrsp.Close()
 
         Catch ex As Exception
             ' On any failure the function returns "" and the message goes to sErr.
@@ -481,9 +481,9 @@ Public Module modHTTPFunctions
 
         ' A zero-length stream gives an empty array, so only the part headers and the trailing
         ' CRLF are written.
-        Dim ImageBuf(CInt(stData.Length - 1)) As Byte
+        Dim ImageBuf() As Byte
         Dim ImageStringData As String
-        stData.Read(ImageBuf, 0, CInt(stData.Length))
+        ImageBuf = New BinaryReader(stData).ReadBytes(CInt(stData.Length - stData.Position))
 
 
         memStream.Write(ImageBuf, 0, ImageBuf.Length)

@@ -70,6 +70,20 @@ Public Class HttpFunctionsTests
         Assert.Equal("a=1&b=two", sBody)
     End Sub
 
+    ''' <summary>
+    ''' Each reply spans hundreds of READ_BUFFER_SIZE reads, so the two workers read at the same time.
+    ''' </summary>
+    <Fact>
+    Public Sub HttpGet_TwoAtOnce_EachGetsItsOwnReply()
+        Dim sA As New String("a"c, 2000000), sB As New String("b"c, 2000000)
+        Using hlA = ServeOnce(26206, Sub(ctx) Reply(ctx, "text/plain", Text.Encoding.ASCII.GetBytes(sA))),
+              hlB = ServeOnce(26207, Sub(ctx) Reply(ctx, "text/plain", Text.Encoding.ASCII.GetBytes(sB)))
+            Dim tA = Task.Run(Function() HttpGet("http://localhost:26206/a", 10000))
+            Dim tB = Task.Run(Function() HttpGet("http://localhost:26207/b", 10000))
+            Assert.True(tA.Result = sA AndAlso tB.Result = sB)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub HttpFunction_UnknownMethod_ReturnsErrorText()
         Assert.Equal("Error:  Unknown HTTP Request ""PUT""", HttpFunction("http://localhost:26299/", 500, Nothing, "PUT"))
@@ -111,6 +125,7 @@ Public Class HttpFunctionsTests
             Using ms As New MemoryStream(Text.Encoding.UTF8.GetBytes("file bytes here"))
                 Assert.Equal("stored", HttpPostFile("localhost:26205", "/upload", ms, "notes.txt", di))
             End Using
+            Assert.Equal(2, di.Count)
         End Using
         Assert.StartsWith("multipart/form-data; boundary=", sType)
         Dim sBoundary = "--" & sType.Substring(sType.IndexOf("=") + 1)
