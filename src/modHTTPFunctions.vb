@@ -125,9 +125,8 @@ Public Module modHTTPFunctions
             ' returned as the reply while bRet stays False.
             If Not (sReqType = "GET" Or sReqType = "POST") Then
                 sError = "Error:  Unknown HTTP Request """ & sReqType & """"
-                Dim sRet1 As String = sError
 
-                m_oHTTP.sRet = sRet1
+                m_oHTTP.sRet = sError
                 Exit Sub
             End If
 
@@ -482,12 +481,10 @@ Public Module modHTTPFunctions
         ' A zero-length stream gives an empty array, so only the part headers and the trailing
         ' CRLF are written.
         Dim ImageBuf() As Byte
-        Dim ImageStringData As String
         ImageBuf = New BinaryReader(stData).ReadBytes(CInt(stData.Length - stData.Position))
 
 
         memStream.Write(ImageBuf, 0, ImageBuf.Length)
-        ImageStringData = System.Text.Encoding.Default.GetString(ImageBuf, 0, ImageBuf.Length)
         Dim o_crlf As Byte() = Encoding.UTF8.GetBytes(vbCrLf)
         ' The CRLF ends the file part so the next boundary starts on its own line.
         memStream.Write(o_crlf, 0, o_crlf.Length)
