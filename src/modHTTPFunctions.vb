@@ -40,8 +40,8 @@ Public Module modHTTPFunctions
         oarg.sCookie = sCookie
         oarg.sRet = ""
         oarg.bRet = False
-        Dim m_httpGET As New RunHttpRequest(oarg)
-        Return m_httpGET.sRet
+        Dim oRequest As New RunHttpRequest(oarg)
+        Return oRequest.sRet
     End Function
 
     Public Sub DebugPrint(ByVal sInfo As String, Optional ByVal bClear As Boolean = False)
@@ -222,7 +222,7 @@ Public Module modHTTPFunctions
         Dim myWriteBuffer() As Byte = New Byte((READ_BUFFER_SIZE) - 1) {}
         Dim bSuccess As Boolean = False
         Dim iReadLen As Integer
-        Dim iReadCursor As Integer
+        Dim iReadCount As Integer
         Dim iReadBytes As Integer
         Dim rspStream As Stream = Nothing
         Dim mbUnknown As Boolean = False
@@ -241,11 +241,11 @@ Public Module modHTTPFunctions
 
             Do
                 If mbUnknown Then
-                    iReadCursor = READ_BUFFER_SIZE
+                    iReadCount = READ_BUFFER_SIZE
                 Else
-                    iReadCursor = Math.Min(READ_BUFFER_SIZE, iReadLen)
+                    iReadCount = Math.Min(READ_BUFFER_SIZE, iReadLen)
                 End If
-                iReadBytes = rspStream.Read(myWriteBuffer, 0, iReadCursor)
+                iReadBytes = rspStream.Read(myWriteBuffer, 0, iReadCount)
 
                 If Not mbUnknown Then
                     iReadLen -= iReadBytes
@@ -315,7 +315,7 @@ Public Module modHTTPFunctions
     End Function
     Public Function PostWithMultipartData(ByVal sHostAddress As String, ByVal sPath As String, fileMimeType As String, fileFormKey As String, stStreamData As Stream, formFileName As String, Optional di As Dictionary(Of String, String) = Nothing, Optional sBasicAuthUserName As String = "", Optional sBasicAuthPassword As String = "", Optional ByRef sErr As String = "") As String
         Dim sReturn As String = ""
-        Dim memStream As Stream = Nothing
+        Dim requestStream As Stream = Nothing
         Try
             ' The scheme is always http. sHostAddress may carry a port, and sPath should begin
             ' with "/".
@@ -337,7 +337,7 @@ Public Module modHTTPFunctions
 
             Dim formDataBoundary As String = CreateFormDataBoundary()
             request.ContentType = "multipart/form-data; boundary=" & formDataBoundary
-            memStream = request.GetRequestStream()
+            requestStream = request.GetRequestStream()
 
             Dim requestLength As Integer = 0
 
@@ -366,35 +366,35 @@ Public Module modHTTPFunctions
 
             '''Convert the string we just created to bytes so we can write it to the stream...
             Dim httpHeaderBytes As Byte() = Encoding.UTF8.GetBytes(o_HttpHeaders)
-            memStream.Write(httpHeaderBytes, 0, httpHeaderBytes.Length)
+            requestStream.Write(httpHeaderBytes, 0, httpHeaderBytes.Length)
 
             '''Write our form data to the stream...
             If Not stStreamData Is Nothing Then
                 ' The file part is written before the dictionary fields.
-                WriteMultiPartFormData(stStreamData, memStream, formDataBoundary, fileMimeType, fileFormKey, formFileName, requestLength)
+                WriteMultiPartFormData(stStreamData, requestStream, formDataBoundary, fileMimeType, fileFormKey, formFileName, requestLength)
             End If
 
             '''Once to set the content length
             If Not di Is Nothing Then
-                WriteMultiPartFormData(di, memStream, formDataBoundary, requestLength)
+                WriteMultiPartFormData(di, requestStream, formDataBoundary, requestLength)
             End If
             ''Write out our post footer
             ''Get the bytes
             Dim PostFooterBytes As Byte() = Encoding.UTF8.GetBytes("--" & formDataBoundary & "--")
-            memStream.Write(PostFooterBytes, 0, PostFooterBytes.Length)
+            requestStream.Write(PostFooterBytes, 0, PostFooterBytes.Length)
 
             Dim wrsp As WebResponse = request.GetResponse()
 
 
             Dim sr As New StreamReader(wrsp.GetResponseStream())
-            memStream.Close()
+            requestStream.Close()
 
             sReturn = sr.ReadToEnd
             wrsp.Close()
 
         Catch ex As Exception
             ' On any failure the function returns "" and the message goes to sErr.
-            memStream = Nothing
+            requestStream = Nothing
             sErr = ex.Message
         End Try
         Return sReturn
@@ -480,11 +480,11 @@ Public Module modHTTPFunctions
 
         ' A zero-length stream gives an empty array, so only the part headers and the trailing
         ' CRLF are written.
-        Dim ImageBuf() As Byte
-        ImageBuf = New BinaryReader(stData).ReadBytes(CInt(stData.Length - stData.Position))
+        Dim fileBytes() As Byte
+        fileBytes = New BinaryReader(stData).ReadBytes(CInt(stData.Length - stData.Position))
 
 
-        memStream.Write(ImageBuf, 0, ImageBuf.Length)
+        memStream.Write(fileBytes, 0, fileBytes.Length)
         Dim o_crlf As Byte() = Encoding.UTF8.GetBytes(vbCrLf)
         ' The CRLF ends the file part so the next boundary starts on its own line.
         memStream.Write(o_crlf, 0, o_crlf.Length)
